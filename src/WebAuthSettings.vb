@@ -7,13 +7,13 @@ Imports System.Web.Configuration
 Friend NotInheritable Class WebAuthSettings
     Inherits Dictionary(Of String, String)
 
-    Private Const AUTH_TYPE As String = "authentication:type"
-    Private Const APP_ID As String = "authentication:appid"
-    Private Const TENANT_ID As String = "authentication:tenantid"
-    Private Const PROXY_URL As String = "authentication:proxy:url"
-    Private Const PROXY_PORT As String = "authentication:proxy:port"
-    Private Const PROXY_USER As String = "authentication:proxy:user"
-    Private Const PROXY_PASSWORD As String = "authentication:proxy:password"
+    Friend Const AUTH_TYPE As String = "authentication:type"
+    Friend Const APP_ID As String = "authentication:appid"
+    Friend Const TENANT_ID As String = "authentication:tenantid"
+    Friend Const PROXY_URL As String = "authentication:proxy:url"
+    Friend Const PROXY_PORT As String = "authentication:proxy:port"
+    Friend Const PROXY_USER As String = "authentication:proxy:user"
+    Friend Const PROXY_PASSWORD As String = "authentication:proxy:password"
 
     Friend ReadOnly Property IsValid As Boolean
         Get

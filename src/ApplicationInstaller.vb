@@ -221,6 +221,10 @@ Public NotInheritable Class ApplicationInstaller : Inherits InstallerBase
     ''' </summary>
     Friend Function Upgrade() As Boolean
 
+        ' Stop app pool so its worker process releases the app files
+        AppendInfo("Stopping application pool ...")
+        WebAppPool.Stop(Setup.Web.SelectedApp.Pool.Name)
+
         ' Backup app folder
         BackupAppFolder(Setup.Web.SelectedApp.Path)
 

@@ -162,9 +162,8 @@ Public NotInheritable Class ApplicationInstaller : Inherits InstallerBase
         MyBase.New(setup)
 
         BasePath = setup.Web.BasePath
-        ' VB names are case-insensitive, so siteName here and below is the SiteName property.
         ' A null selected site leaves it Nothing, which ValidateAppSettings rejects.
-        siteName = setup.Web.SelectedSite?.Name
+        SiteName = setup.Web.SelectedSite?.Name
     End Sub
 
     ''' <summary>
@@ -240,7 +239,7 @@ Public NotInheritable Class ApplicationInstaller : Inherits InstallerBase
         End If
 
         ' Update app in iis
-        WebApp.Update(siteName, AppName, Setup.Web.SelectedApp)
+        WebApp.Update(SiteName, AppName, Setup.Web.SelectedApp)
 
         ' Update app pool
         WebAppPool.Update(Setup.Web.SelectedApp.Pool.Name)
@@ -525,7 +524,7 @@ Public NotInheritable Class ApplicationInstaller : Inherits InstallerBase
     Private Sub CreateApplication()
         AppendInfo("Creating application ...")
 
-        WebApp.Create(siteName, AppName, FullPath, PoolName,
+        WebApp.Create(SiteName, AppName, FullPath, PoolName,
         Setup.Database.GetConnectionString)
 
         Operations.Add(Operation.CreateApp)
@@ -554,7 +553,7 @@ Public NotInheritable Class ApplicationInstaller : Inherits InstallerBase
     Private Sub DeleteApplication()
         If Operations.Contains(Operation.CreateApp) Then
             AppendInfo("Removing application ...")
-            WebApp.Remove(siteName, AppName)
+            WebApp.Remove(SiteName, AppName)
         End If
     End Sub
 
